@@ -28,6 +28,44 @@ Partial Public Class Connect
         Me.ProjectsUniqueNameTable = New Hashtable
     End Sub
 
+    Public Sub OnConnection(ByVal Application As Object, ByVal ConnectMode As Extensibility.ext_ConnectMode,
+                            ByVal AddInInst As Object, ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnConnection
+        Me.App = CType(Application, EnvDTE80.DTE2)
+        Me.AddIn = CType(AddInInst, EnvDTE.AddIn)
+
+        'Sprache wie in Tools: LCID 0 heißt Sprache der IDE
+        Dim LCID As Integer = Me.App.Properties(Tools.AddinName, "General").Item("LCID").Value
+        Me.CultureInfo = New System.Globalization.CultureInfo(Tools.IIf(LCID = 0, Me.App.LocaleID, LCID))
+        Me.StringResources = New Resources.ResourceManager("VersionNumberGenerator.Resource", System.Reflection.Assembly.GetExecutingAssembly)
+
+        Me.Tools = New Tools(Me.App, Me.AddIn, Me.StringResources)
+
+        'Einträge für die Menüs, jeweils hinter dem Referenz-Control
+        Dim BuildOrder As New Tools.ControlInfo(Tools.itemToolBuildOrderGuid, Tools.itemToolBuildOrderCmdID)
+        Dim NewFilter As New Tools.ControlInfo(Tools.itemNewFilterGuid, Tools.itemNewFilterCmdID)
+        Me.menuProjectItem = New Tools.ControlData(BuildOrder, "ProjectItem", GetString("strMenuProject"), GetString("strMenuProjectTip"))
+        Me.menuToolsItem = New Tools.ControlData(New Tools.ControlInfo(Tools.itemCreateGUIDGuid, Tools.itemCreateGUIDCmdID), "ToolsItem",
+                                                 GetString("strMenuSolution"), GetString("strMenuSolutionTip"))
+        Me.menuSelectedProjectItem = New Tools.ControlData(NewFilter, "SelectedProjectItem", GetString("strMenuSelectedProject"), GetString("strMenuSelectedProjectTip"))
+        Me.menuSolutionItem = New Tools.ControlData(NewFilter, "SolutionItem", GetString("strMenuSolution"), GetString("strMenuSolutionTip"))
+        Me.menuMultiProjectItem = New Tools.ControlData(BuildOrder, "MultiProjectItem", GetString("strMenuMultiProject"), GetString("strMenuMultiProjectTip"))
+
+        'Menüeinstellung: 1 Projekt, 16 Extras, 2, 4 und 8 Kontextmenüs
+        Dim MenuState As Integer = General.GetMenuState()
+        If (MenuState And 1) = 1 Then Me.Tools.AddCtrlToCmdBar(New Tools.ControlInfo(Tools.guidSHLMainMenu, Tools.menuProjectCmdID), Me.menuProjectItem)
+        If (MenuState And 16) = 16 Then Me.Tools.AddCtrlToCmdBar(New Tools.ControlInfo(Tools.guidSHLMainMenu, Tools.menuToolsCmdID), Me.menuToolsItem)
+        If (MenuState And 2) = 2 Then Me.Tools.AddCtrlToCmdBar(New Tools.ControlInfo(Tools.guidSHLMainMenu, Tools.popupProjectAddCmdID), Me.menuSelectedProjectItem)
+        If (MenuState And 4) = 4 Then Me.Tools.AddCtrlToCmdBar(New Tools.ControlInfo(Tools.guidSHLMainMenu, Tools.popupSolutionAddCmdID), Me.menuSolutionItem)
+        If (MenuState And 8) = 8 Then Me.Tools.AddCtrlToCmdBar(New Tools.ControlInfo(Tools.guidSHLMainMenu, Tools.contextMultiProjectCmdID), Me.menuMultiProjectItem)
+
+        'Delegates für BuildEvents
+        Me.BuildEvents = Me.App.Events.BuildEvents
+    End Sub
+
+    Private Function GetString(ByVal Name As String) As String
+        Return Me.StringResources.GetString(Name, Me.CultureInfo)
+    End Function
+
     Public Sub OnDisconnection(ByVal DisconnectMode As Extensibility.ext_DisconnectMode,
                                ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnDisconnection
 

@@ -21,7 +21,7 @@ Public Class General
     ''' All settings of the options page live under this key in HKEY_CURRENT_USER.
     ''' </summary>
     Private Const cHKeyVNG As String = "SOFTWARE\lanviZo\VNG\2008"
-    Private Shared optionPagePropertiesObject As OptionPageProperties
+    Private Shared optionPagePropertiesObject As New OptionPageProperties
     Private Shared topSize As Size
     Private Shared topSizeFound As Boolean
 
@@ -288,7 +288,7 @@ Public Class General
             End If
         Next
 
-        Dim dllSatellit As String = "VersionNumberGenerator2008.resources.dll"
+        Dim dllSatellit As String = Tools.AddinFileName & ".resources.dll"
 
         ' A path to the satellite DLL lies in a culture folder, so two levels up gives the folder
         ' holding all culture folders.

@@ -48,7 +48,7 @@ Public Class Tools
         OutputWindow = DirectCast(App.Windows.Item(EnvDTE.Constants.vsWindowKindOutput).Object, OutputWindow)
         ' An LCID of 0 from the add-in's General options means no language was chosen, so the
         ' IDE's own locale is used instead.
-        Dim lcid As Integer = CInt(App(AddinName, "General").Item("LCID").Value)
+        Dim lcid As Integer = CInt(App.Properties(AddinName, "General").Item("LCID").Value)
         CultureInfo = New CultureInfo(IIf(lcid = 0, App.LocaleID, lcid))
         ' The parameter shadows the field, so Me. is needed on the next line; because it is
         ' ByRef, the caller's variable also receives this new manager.
