@@ -22,6 +22,8 @@ Partial Public Class Connect
 
     'Hashtable für die eindeutige Projektnamen
     Private ProjectsUniqueNameTable As Collections.Hashtable
+    'BuildGenerator je Projekt, damit der Done-Schritt mit den Daten des Begin-Schritts arbeitet
+    Private BuildGeneratorTable As New Collections.Hashtable
 
     Public Sub New()
         'Initialize
@@ -258,6 +260,7 @@ Partial Public Class Connect
                         ProjectsUniqueNameTable.Add(Project.ToLower, True)
                         Dim BG As BuildGenerator = New BuildGenerator(Me.App, Me.AddIn, Proj.Name, ProjectConfig)
                         BG.BuildProjConfigBegin(Proj)
+                        Me.BuildGeneratorTable.Item(Project.ToLower) = BG
                     Else
                         'Eintrag negativ, bei nächsten Config überspringen
                         ProjectsUniqueNameTable.Item(Project.ToLower) = False
@@ -283,7 +286,7 @@ Partial Public Class Connect
                         ' once per project and build.
                         Dim Success2 As Boolean = CType(ProjectsUniqueNameTable.Item(Project.ToLower), Boolean)
                         If Success2 = True Then
-                            Dim BG As BuildGenerator = New BuildGenerator(Me.App, Me.AddIn, Proj.Name, ProjectConfig)
+                            Dim BG As BuildGenerator = Me.BuildGeneratorTable.Item(Project.ToLower)
                             BG.BuildProjConfigDone(Success)
                         End If
                     End If

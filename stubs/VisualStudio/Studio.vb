@@ -100,6 +100,31 @@ Public Class Studio
         Return Handled
     End Function
 
+    ''' <summary>
+    ''' A build of the solution in each configuration in turn: begin, then each project's begin and done in
+    ''' solution order, then done. A project fails when one of its files is missing on disk.
+    ''' </summary>
+    Public Sub Build(Action As vsBuildAction, ParamArray Configurations As String())
+        Dim Events = Dte.Events.BuildEvents
+        Dim Output = Dte.Windows.OutputWindowPanes(0)
+        Events.Raise("OnBuildBegin", vsBuildScope.vsBuildScopeSolution, Action)
+        For Each Configuration In Configurations
+            For Each Project In Dte.Solution.All.Where(Function(p) p.Kind <> "{2150E333-8FDC-42A3-9474-1A3956D46DE8}")
+                Project.ActiveConfiguration = If(Project.Configurations.FirstOrDefault(Function(c) c.Name = Configuration), Project.ActiveConfiguration)
+                Output.OutputString(String.Format("------ {0} started: Project: {1}, Configuration: {2} Win32 ------" & vbLf, Action.ToString().Substring(13), Project.Name, Configuration))
+                Events.Raise("OnBuildProjConfigBegin", Project.UniqueName, Configuration, "Win32", Configuration & "|Win32")
+                Dim Missing = If(Action = vsBuildAction.vsBuildActionClean, Nothing, Project.Files().FirstOrDefault(Function(f) Not File.Exists(f)))
+                If Missing IsNot Nothing Then Output.OutputString("error: cannot open " & Missing & vbLf)
+                Events.Raise("OnBuildProjConfigDone", Project.UniqueName, Configuration, "Win32", Configuration & "|Win32", Missing Is Nothing)
+            Next
+        Next
+        Events.Raise("OnBuildDone", vsBuildScope.vsBuildScopeSolution, Action)
+    End Sub
+
+    Public Sub Open(File As String)
+        Dte.Documents.Add(New DocumentHost(Dte.Documents, File))
+    End Sub
+
     Public Function Pane(Name As String) As String
         Return Dte.Windows.OutputWindowPanes.First(Function(p) p.Name = Name).Text.ToString()
     End Function
