@@ -43,12 +43,18 @@ Public Module Fixture
         Return Path.Combine(Folder, "Test.sln")
     End Function
 
-    ''' <summary>Sets the add-in's Menu setting in the registry; Nothing removes it (default).</summary>
-    Public Sub SetMenu(Value As Integer?)
+    ''' <summary>Sets one of the add-in's settings (Menu, LCID) in the registry; Nothing removes it (default).</summary>
+    Public Sub SetSetting(Name As String, Value As Integer?)
         Using Key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("SOFTWARE\lanviZo\VNG\2008")
-            If Value.HasValue Then Key.SetValue("Menu", Value.Value) Else Key.DeleteValue("Menu", False)
+            If Value.HasValue Then Key.SetValue(Name, Value.Value) Else Key.DeleteValue(Name, False)
         End Using
     End Sub
+
+    Public Function Setting(Name As String) As Object
+        Using Key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\lanviZo\VNG\2008")
+            Return Key.GetValue(Name)
+        End Using
+    End Function
 
     Public Function Load(Edition As String, Optional Solution As String = Nothing) As Studio
         Dim Studio As New Studio(AddInFile(Edition), Solution)

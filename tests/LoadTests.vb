@@ -4,7 +4,7 @@ Imports Xunit
 Public Class LoadTests
     <Theory, MemberData(NameOf(Fixture.Editions), MemberType:=GetType(Fixture))>
     Public Sub DefaultMenusGetTheCommandsAndUnloadRemovesThem(Edition As String)
-        Fixture.SetMenu(Nothing)
+        Fixture.SetSetting("Menu", Nothing)
         Dim Studio = Fixture.Load(Edition, Fixture.WriteSolution("App:1", "Lib:4", "Tool:cs"))
 
         Dim Menus = Studio.Menus()

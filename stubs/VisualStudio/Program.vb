@@ -2,7 +2,7 @@
 Public Module Program
     Public Function Main(Args As String()) As Integer
         If Args.Length < 2 Then
-            Console.WriteLine("usage: VisualStudio.exe <add-in>.AddIn <solution>.sln|- [select:P1,P2] [menus] [run:Command] [build|clean|deploy:Configuration[,...]] [open:File] [unload] ...")
+            Console.WriteLine("usage: VisualStudio.exe <add-in>.AddIn <solution>.sln|- [select:P1,P2] [menus] [run:Command] [build|clean|deploy:Configuration[,...]] [open:File] [options] [unload] ...")
             Return 2
         End If
         Dim Studio As New Studio(Args(0), If(Args(1) = "-", Nothing, Args(1)))
@@ -22,6 +22,8 @@ Public Module Program
                     Studio.Build(CType([Enum].Parse(GetType(EnvDTE.vsBuildAction), "vsBuildAction" & Name, True), EnvDTE.vsBuildAction), Value.Split(","c))
                 Case "open"
                     Studio.Open(Value)
+                Case "options"
+                    Windows.Forms.Application.Run(New OptionsDialog(Studio, "Version Number Generator", "General"))
                 Case "unload"
                     Studio.Disconnect(Extensibility.ext_DisconnectMode.ext_dm_HostShutdown)
                     Console.WriteLine("commands left: " & String.Join(", ", Studio.Dte.Commands.Select(Function(c) c.Name)))

@@ -16,6 +16,9 @@ Public Class Studio
     Private ReadOnly PageObjects As New Dictionary(Of String, Object)
 
     Public Sub New(AddInFile As String, Optional SolutionFile As String = Nothing)
+        ' What Windows always has and the add-in reads: the desktop settings key, and a browser on the PATH.
+        Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Control Panel\Desktop").Close()
+        Environment.SetEnvironmentVariable("PATH", Path.GetDirectoryName(GetType(Studio).Assembly.Location) & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
         Dim ns As XNamespace = "http://schemas.microsoft.com/AutomationExtensibility"
         Dim Xml = XDocument.Load(AddInFile).Root
         Dim Folder = Path.GetDirectoryName(Path.GetFullPath(AddInFile))
