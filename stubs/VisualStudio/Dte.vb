@@ -132,7 +132,6 @@ End Class
 
 Public Class AddInHost
     Public Name As String
-    Public Description As String
     Public ProgID As String
     Public SatelliteDllPath As String
     Private ReadOnly Studio As Studio

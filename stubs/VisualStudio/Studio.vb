@@ -32,7 +32,7 @@ Public Class Studio
         Next
         Dte = New DteHost(Me, Xml.Element(ns + "HostApplication").Element(ns + "Version").Value)
         If SolutionFile IsNot Nothing Then Dte.Solution = New SolutionHost(SolutionFile)
-        AddIn = New AddInHost(Me) With {.Name = Entry.Element(ns + "FriendlyName").Value, .Description = Entry.Element(ns + "Description").Value,
+        AddIn = New AddInHost(Me) With {.Name = Entry.Element(ns + "FriendlyName").Value,
                                        .ProgID = ClassName, .SatelliteDllPath = AddInAssembly.Location}
         Dte.AddIns.Add(AddIn)
         App = Forwarder.WrapDte(Dte, AddInAssembly)
