@@ -1,4 +1,6 @@
 ' Stand-in for Visual Studio: the Tools > Options dialog, holding an add-in's page with OK, Cancel and Help.
+Imports System.Diagnostics
+Imports System.Reflection
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
 
@@ -9,6 +11,19 @@ Public Class OptionsDialog
     <DllImport("user32")>
     Private Shared Sub SetPageArea(Width As Integer, Height As Integer)
     End Sub
+
+    ''' <summary>The desktop's shell hands an address to the browser; Mono 6.8's shell execute stops before it runs
+    ''' xdg-open, so the stand-in does that step for it.</summary>
+    Shared Sub New()
+        Dim Harmony As New HarmonyLib.Harmony("VisualStudio")
+        Harmony.Patch(GetType(Process).GetMethod("StartWithShellExecuteEx", BindingFlags.Instance Or BindingFlags.NonPublic),
+                      New HarmonyLib.HarmonyMethod(GetType(OptionsDialog).GetMethod(NameOf(ShellExecute), BindingFlags.Static Or BindingFlags.NonPublic)))
+    End Sub
+
+    Private Shared Function ShellExecute(startInfo As ProcessStartInfo) As Boolean
+        Process.Start(New ProcessStartInfo("xdg-open", """" & startInfo.FileName & """") With {.UseShellExecute = False}).WaitForExit()
+        Return False
+    End Function
 
     Public ReadOnly Page As EnvDTE.IDTToolsOptionsPage
     Private ReadOnly PageArea As New Panel With {.Left = 192, .Top = 12, .Width = 400, .Height = 290}
