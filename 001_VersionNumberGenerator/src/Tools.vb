@@ -119,21 +119,19 @@ Public Class Tools
     End Function
 
     ''' <summary>
-    ''' Only the first selected project is examined. Nothing comes back if nothing is selected or if
-    ''' the first one is not a C++ project, even when a later selection is.
+    ''' The first C++ project of the selection. Nothing comes back if no C++ project is selected.
     ''' </summary>
     Public Function GetActiveVCProject() As Object
         Dim Project As Project = Nothing
         Dim Projects As Array = App.ActiveSolutionProjects
-        If Projects.Length > 0 Then
-            Project = Projects.GetValue(0)
+        For Each Project In Projects
             ' Kind is matched as an exact string against VCProjectGUID, so case and braces must
             ' agree.
-            If Not Project.Kind.ToString.Equals(VCProjectGUID) Then
-                Project = Nothing
+            If Project.Kind.ToString.Equals(VCProjectGUID) Then
+                Return Project
             End If
-        End If
-        Return Project
+        Next
+        Return Nothing
     End Function
 
     ''' <summary>

@@ -99,22 +99,20 @@ Public Class Tools
 
     ' Returns the first in order VC++ project Object
     Public Function GetActiveVCProject() As Object
-        ' Only the first selected project is checked; an empty selection or a non-VC++ first
-        ' project gives Nothing.
-        Dim activeVCProject As Project = Nothing
+        ' A selection without a VC++ project gives Nothing.
+        Dim activeVCProject As Project
         Dim projects As Array = CType(App.ActiveSolutionProjects, Array)
-        If projects.Length > 0 Then
-            activeVCProject = CType(projects.GetValue(0), Project)
-            If Not activeVCProject.Kind.ToString.Equals(VCProjectGUID) Then
-                activeVCProject = Nothing
+        For Each activeVCProject In projects
+            If activeVCProject.Kind.ToString.Equals(VCProjectGUID) Then
+                Return activeVCProject
             End If
-        End If
-        Return activeVCProject
+        Next
+        Return Nothing
     End Function
 
     ' Returns name of the first in order active VC++ project
     Public Function GetActiveVCProjectName() As String
-        ' Precondition: the first selected project must be a VC++ project, otherwise Name is
+        ' Precondition: a VC++ project must be among the selected ones, otherwise Name is
         ' read on Nothing and throws.
         Return CType(GetActiveVCProject, Project).Name
     End Function
