@@ -98,6 +98,26 @@ Public Class BuildTests
     End Sub
 
     <Theory, MemberData(NameOf(Fixture.Editions), MemberType:=GetType(Fixture))>
+    Public Sub AFailedBuildThatWasNotStampedEndsQuietly(Edition As String)
+        Dim Sln = Fixture.WriteSolution("App:1")
+        Dim Folder = Path.Combine(Path.GetDirectoryName(Sln), "App")
+        Dim Rc = Read(Folder, "App.rc")
+        File.Delete(Path.Combine(Folder, "App.cpp"))
+        Fixture.Load(Edition, Sln).Build(vsBuildAction.vsBuildActionBuild, "Release")
+        Assert.Equal(Rc, Read(Folder, "App.rc"))
+        Assert.Empty(Directory.GetFiles(Folder, "*.backup"))
+
+        Dim Studio = Stamped(Edition, "#define DEBUG 0|#define TEMPLATE ""1.2.3.4""", Folder)
+        Dim Header = Read(Folder, "VersionInfo.h")
+        Rc = Read(Folder, "App.rc")
+        File.Delete(Path.Combine(Folder, "App.cpp"))
+        Studio.Build(vsBuildAction.vsBuildActionBuild, "Debug")
+        Assert.Equal(Header, Read(Folder, "VersionInfo.h"))
+        Assert.Equal(Rc, Read(Folder, "App.rc"))
+        Assert.Empty(Directory.GetFiles(Folder, "*.backup"))
+    End Sub
+
+    <Theory, MemberData(NameOf(Fixture.Editions), MemberType:=GetType(Fixture))>
     Public Sub CleanDoesNothingAndABatchStampsForItsFirstConfigurationOnly(Edition As String)
         Dim Folder As String = Nothing
         Dim Studio = Stamped(Edition, "#define DEBUG 1|#define TEMPLATE ""1.2.3.*""|#define BUILD 0", Folder)

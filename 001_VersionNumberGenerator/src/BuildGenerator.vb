@@ -581,13 +581,14 @@ ProjectItems.ContainingProject.Name) & vbLf & ex.Message)
     End Sub
 
     ''' <summary>
-    ''' Runs when the build ends. A failed build copies every backup over its file; if a restore
-    ''' copy throws, the method stops there and the backups stay on disk. Otherwise the backups
-    ''' are deleted, and File.Delete does not throw for a missing file.
+    ''' Runs when the build ends, and only where BuildProjConfigBegin found the header and went
+    ''' on: a build it left alone ends quietly. A failed build copies every backup over its file;
+    ''' if a restore copy throws, the method stops there and the backups stay on disk. Otherwise
+    ''' the backups are deleted, and File.Delete does not throw for a missing file.
     ''' </summary>
     Friend Sub BuildProjConfigDone(ByVal Success As Boolean)
         Dim item As String
-        If EnabledState Then
+        If VersionInfoHeaderPath <> Nothing And (Release Or DebugState) And EnabledState Then
             If Not Success Then
                 Try
                     ' restore any backup file
