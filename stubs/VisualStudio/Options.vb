@@ -13,8 +13,11 @@ Public Class OptionsDialog
     End Sub
 
     ''' <summary>The desktop's shell hands an address to the browser; Mono 6.8's shell execute stops before it runs
-    ''' xdg-open, so the stand-in does that step for it.</summary>
-    Shared Sub New()
+    ''' xdg-open, so the stand-in does that step for it, once, when Help is first pressed.</summary>
+    Private Shared Sub PatchShellExecute()
+        Static Patched As Boolean
+        If Patched Then Return
+        Patched = True
         Dim Harmony As New HarmonyLib.Harmony("VisualStudio")
         Harmony.Patch(GetType(Process).GetMethod("StartWithShellExecuteEx", BindingFlags.Instance Or BindingFlags.NonPublic),
                       New HarmonyLib.HarmonyMethod(GetType(OptionsDialog).GetMethod(NameOf(ShellExecute), BindingFlags.Static Or BindingFlags.NonPublic)))
@@ -64,6 +67,7 @@ Public Class OptionsDialog
     ''' <summary>The IDE reports what a page's Help throws and stays up.</summary>
     Public Sub Help()
         Try
+            PatchShellExecute()
             Page.OnHelp()
         Catch ex As Exception
             Console.WriteLine("Help failed: " & ex.Message)

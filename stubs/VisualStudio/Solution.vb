@@ -72,9 +72,26 @@ Public Class ProjectHost
                 Into.Add(Filter)
                 ReadFiles(Child, Filter.ProjectItems)
             ElseIf Child.Name = "File" Then
-                Into.Add(New ProjectItemHost(Into, Nothing, Path.GetFullPath(Path.Combine(Directory, CStr(Child.Attribute("RelativePath")).Replace("\"c, "/"c)))))
+                Into.Add(New ProjectItemHost(Into, Nothing, FilePath(Child)))
             End If
         Next
+    End Sub
+
+    Private Function FilePath(File As XElement) As String
+        Return Path.GetFullPath(Path.Combine(Directory, CStr(File.Attribute("RelativePath")).Replace("\"c, "/"c)))
+    End Function
+
+    ''' <summary>Writes a file that the add-in added or removed into the .vcproj, as the IDE saves a changed project.</summary>
+    Public Sub Save(File As String, Added As Boolean)
+        If Kind <> SolutionHost.VCProjectKind Then Return
+        Dim Xml = XDocument.Load(FullName)
+        If Added Then
+            Dim Relative = Uri.UnescapeDataString(New Uri(Directory).MakeRelativeUri(New Uri(File)).ToString()).Replace("/"c, "\"c)
+            Xml.Root.Element("Files").Add(New XElement("File", New XAttribute("RelativePath", If(Relative.StartsWith(".."), "", ".\") & Relative)))
+        Else
+            Xml.Root.Element("Files").Descendants("File").Where(Function(f) FilePath(f) = File).Remove()
+        End If
+        Xml.Save(FullName)
     End Sub
 
     Public ReadOnly Property Directory As String
@@ -129,6 +146,7 @@ Public Class ProjectItemsHost
     Public Function AddFromFile(FileName As String) As ProjectItemHost
         Dim Added As New ProjectItemHost(Me, Nothing, Path.Combine(ContainingProject.Directory, FileName))
         Add(Added)
+        ContainingProject.Save(Added.Path, True)
         Return Added
     End Function
 
@@ -162,6 +180,7 @@ Public Class ProjectItemHost
 
     Public Sub Remove()
         Parent.Remove(Me)
+        Parent.ContainingProject.Save(Path, False)
     End Sub
 End Class
 
