@@ -100,7 +100,7 @@ Public Class Tools
     ' Returns the first in order VC++ project Object
     Public Function GetActiveVCProject() As Object
         ' A selection without a VC++ project gives Nothing.
-        Dim activeVCProject As Project
+        Dim activeVCProject As Project = Nothing
         Dim projects As Array = CType(App.ActiveSolutionProjects, Array)
         For Each activeVCProject In projects
             If activeVCProject.Kind.ToString.Equals(VCProjectGUID) Then
