@@ -40,6 +40,21 @@ Public Class BuildTests
     End Sub
 
     <Theory, MemberData(NameOf(Fixture.Editions), MemberType:=GetType(Fixture))>
+    Public Sub AHeaderInASubfolderListedAfterAnotherFilterIsStamped(Edition As String)
+        Dim Sln = Fixture.WriteSolution("App:1")
+        Dim Folder = Path.Combine(Path.GetDirectoryName(Sln), "App")
+        File.WriteAllText(Path.Combine(Folder, "App.vcproj"), Read(Folder, "App.vcproj").Replace("<Filter Name=""Resource Files"">",
+            "<Filter Name=""Header Files""><File RelativePath="".\inc\VersionInfo.h""/></Filter><Filter Name=""Resource Files"">"))
+        Directory.CreateDirectory(Path.Combine(Folder, "inc"))
+        File.WriteAllText(Path.Combine(Folder, "inc", "VersionInfo.h"), "// VersionInfo.h" & vbCrLf & "#define TEMPLATE ""2.5.3.*""" & vbCrLf & "#define BUILD 4" & vbCrLf)
+
+        Fixture.Load(Edition, Sln).Build(vsBuildAction.vsBuildActionBuild, "Release")
+
+        Assert.Contains(" FILEVERSION 2,5,3,5" & vbCrLf, Read(Folder, "App.rc"))
+        Assert.Contains("#define BUILD 5", Read(Folder, Path.Combine("inc", "VersionInfo.h")))
+    End Sub
+
+    <Theory, MemberData(NameOf(Fixture.Editions), MemberType:=GetType(Fixture))>
     Public Sub EachTemplateKindGivesItsVersion(Edition As String)
         Dim Folder As String = Nothing
         For Each Template In {"1.2.3.*""|#define BUILD 41=1,2,3,42", "1.2.3.4""=1,2,3,4", "1.2.*""=1,2," & Days & ","}

@@ -48,6 +48,7 @@ Public Class VersionInfo
 #Region " Project Item functions "
     Private Function SearchForItem(ByVal ProjectItems As ProjectItems, ByVal Item As String) As String
         Static Found As Boolean = False
+        Found = False
         Dim FilesForItem As String
 
         For Each NextProjectItem As ProjectItem In ProjectItems

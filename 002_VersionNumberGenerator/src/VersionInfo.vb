@@ -53,7 +53,9 @@ Public Class VersionInfo
     Private Function SearchForItem(ByVal ProjectItems As EnvDTE.ProjectItems, ByVal Item As String) As String
         ' Found is Static, so a match set inside a nested folder is still seen by each
         ' enclosing level, which then returns that level's ItemPath up the recursion.
+        ' Each search starts with Found False.
         Static Found As Boolean = False
+        Found = False
 
         For Each ProjectItem As EnvDTE.ProjectItem In ProjectItems
             If ProjectItem.ProjectItems.Count = 0 Then
