@@ -48,10 +48,19 @@ Public Class BuildTests
         Directory.CreateDirectory(Path.Combine(Folder, "inc"))
         File.WriteAllText(Path.Combine(Folder, "inc", "VersionInfo.h"), "// VersionInfo.h" & vbCrLf & "#define TEMPLATE ""2.5.3.*""" & vbCrLf & "#define BUILD 4" & vbCrLf)
 
-        Fixture.Load(Edition, Sln).Build(vsBuildAction.vsBuildActionBuild, "Release")
+        Dim Studio = Fixture.Load(Edition, Sln)
+        Studio.Build(vsBuildAction.vsBuildActionBuild, "Release")
 
         Assert.Contains(" FILEVERSION 2,5,3,5" & vbCrLf, Read(Folder, "App.rc"))
         Assert.Contains("#define BUILD 5", Read(Folder, Path.Combine("inc", "VersionInfo.h")))
+
+        ' Adding version info again keeps the header where the project lists it.
+        Studio.SelectProjects("App")
+        Studio.Click("ProjectItem")
+        Studio.Build(vsBuildAction.vsBuildActionBuild, "Release")
+
+        Assert.Contains(" FILEVERSION 2,5,3,6" & vbCrLf, Read(Folder, "App.rc"))
+        Assert.Contains("#define BUILD 6", Read(Folder, Path.Combine("inc", "VersionInfo.h")))
     End Sub
 
     <Theory, MemberData(NameOf(Fixture.Editions), MemberType:=GetType(Fixture))>

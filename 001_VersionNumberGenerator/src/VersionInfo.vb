@@ -106,10 +106,11 @@ Public Class VersionInfo
     End Sub
 
     Private Sub ReloadProjectItem(ByVal Project As Project, ByVal ItemName As String)
+        Dim ItemPath As String = ProjectFilePath(Project, ItemName)
         ' Removing the item before adding it back keeps it from being listed twice when it was
         ' already in the project.
         RemoveProjectItem(Project.ProjectItems, ItemName)
-        Project.ProjectItems.AddFromFile(ItemName)
+        Project.ProjectItems.AddFromFile(ItemPath)
     End Sub
 
     Private Sub ReloadProjectItems(ByVal Project As Project, ByVal ParamArray ItemNames() As String)

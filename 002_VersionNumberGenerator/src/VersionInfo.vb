@@ -126,8 +126,10 @@ Public Class VersionInfo
     End Sub
 
     Private Sub ReloadProjectItem(ByVal Project As EnvDTE.Project, ByVal ItemName As String)
+        Dim ItemPath As String = ProjectFilePath(Project, ItemName)
+
         RemoveProjectItem(Project.ProjectItems, ItemName)
-        Project.ProjectItems.AddFromFile(ItemName)
+        Project.ProjectItems.AddFromFile(ItemPath)
     End Sub
 
     Private Sub ReloadProjectItems(ByVal Project As EnvDTE.Project, ByVal ParamArray ItemNames() As String)
