@@ -355,12 +355,12 @@ CompactVersionNumber(old_version_match, new_version_match))
     End Sub
 
     ''' <summary>
-    ''' The empty replacement keeps any existing template. "1.0.*" is written only when the
-    ''' header has neither a template nor a commented-out one.
+    ''' The empty replacement keeps any existing template. The fallback "1.0.0.*" is written only
+    ''' when the header has neither a template nor a commented-out one.
     ''' </summary>
     Private Sub UpdateVersionTemplate(ByRef input As String)
         ReplacePattern(input, define_version_template_pattern, _
-                       "", WriteVIHVersionTemplate("1.0.*"))
+                       "", WriteVIHVersionTemplate("1.0.0.*"))
     End Sub
 
     Private Sub UpdateVersion(ByRef input As String)

@@ -48,6 +48,7 @@ Public Class General
         ' Falls back to the installed UI culture when PreferredUILanguages is not set; only the
         ' first listed language is returned.
         Dim MUILanguages() As String = CType(RegKeyObj.GetValue("PreferredUILanguages", DefaultMUILanguage), String())
+        RegKeyObj.Close()
 
         Return MUILanguages(0)
 
@@ -60,6 +61,7 @@ Public Class General
             Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cHKeyVNG)
 
         Dim registryValue As Int32 = CType(RegKeyObj.GetValue("LCID", 0), Int32)
+        RegKeyObj.Close()
 
         Return registryValue
 
@@ -71,6 +73,7 @@ Public Class General
             Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cHKeyVNG)
 
         RegKeyObj.SetValue("LCID", registryValue, Microsoft.Win32.RegistryValueKind.DWord)
+        RegKeyObj.Close()
 
     End Sub
 
@@ -82,6 +85,7 @@ Public Class General
         ' Bits: 1 project menu, 16 tools menu, 2, 4 and 8 the context menus. The default 15 is 1
         ' plus 14: project and all context menus on, tools menu off.
         Dim registryValue As Int32 = CType(RegKeyObj.GetValue("Menu", 15), Int32)
+        RegKeyObj.Close()
 
         Return registryValue
 
@@ -93,6 +97,7 @@ Public Class General
             Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cHKeyVNG)
 
         RegKeyObj.SetValue("Menu", registryValue, Microsoft.Win32.RegistryValueKind.DWord)
+        RegKeyObj.Close()
 
     End Sub
 

@@ -159,8 +159,8 @@ Public Class Tools
     End Function
 
     ''' <summary>
-    ''' Walks items whose SubProject is set, descending through non-C++ containers until a C++
-    ''' project is met.
+    ''' Walks items whose SubProject is set, descending through non-C++ containers and counting
+    ''' each C++ project met.
     ''' </summary>
     Private Function VCSubProjectsCount(ByRef ProjectItems As EnvDTE.ProjectItems) As Integer
         Dim Count As Integer
@@ -174,8 +174,7 @@ Public Class Tools
                 If Not SubProject.Kind.ToString.Equals(VCProjectGUID) Then
                     Count += VCSubProjectsCount(SubProject.ProjectItems)
                 Else
-                    Count = 1
-                    Exit For
+                    Count += 1
                 End If
             End If
         Next

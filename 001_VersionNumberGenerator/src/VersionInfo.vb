@@ -53,9 +53,7 @@ Public Class VersionInfo
 
         For Each NextProjectItem As ProjectItem In ProjectItems
             If NextProjectItem.ProjectItems.Count = 0 Then
-                ' EndsWith also matches longer names that end in the item name, such as a file
-                ' named MyVersionInfo.h.
-                If NextProjectItem.Name.EndsWith(Item) Then
+                If NextProjectItem.Name = Item Then
                     Found = True
                     ' FileNames is one-based, so index 1 is the item's first file.
                     Return NextProjectItem.FileNames(1)
@@ -242,6 +240,7 @@ Public Class VersionInfo
                 StreamWriter = New StreamWriter(FileStream, GetEncoding)
                 StreamWriter.Write(Buffer)
             Catch IOException As Exception
+                If Not FileStream Is Nothing Then FileStream.Close()
                 OutputWindowPane.OutputString(vbLf & String.Format(StringResources.GetString("strVHErrorCreate", CultureInfo), VersionInfoHeaderName, Project.Name) & vbLf & IOException.Message)
                 Return False
             End Try
@@ -339,6 +338,7 @@ Public Class VersionInfo
     Private Sub AddVersionInfoResult(ByVal AddVersionInfoCount As Integer, ByVal Errors As Integer)
         ' One error or one success writes no summary. In those cases the per-project message is
         ' the only report.
+        If OutputWindowPane Is Nothing Then OutputWindowPane = CType(Tools.FindOutputWindowPane(OutputWindowPaneName, True), OutputWindowPane)
         If Errors > 1 Then
             OutputWindowPane.OutputString(String.Format(StringResources.GetString("strVRError", CultureInfo), Errors) & vbLf)
         ElseIf Errors = 0 Then
