@@ -149,7 +149,7 @@ Public Class Tools
                 If Not m_Project.Kind.ToString.Equals(VCProjectGUID) Then
                     count += VCSubProjectsCount(m_Project.ProjectItems)
                 Else
-                    Return 1
+                    count += 1
                 End If
             End If
         Next

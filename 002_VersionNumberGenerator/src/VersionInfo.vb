@@ -59,9 +59,7 @@ Public Class VersionInfo
 
         For Each ProjectItem As EnvDTE.ProjectItem In ProjectItems
             If ProjectItem.ProjectItems.Count = 0 Then
-                ' Leaf items match by suffix, so a file named e.g. "MyVersionInfo.h" also
-                ' counts as VersionInfo.h.
-                If ProjectItem.Name.EndsWith(Item) Then
+                If ProjectItem.Name = Item Then
                     Found = True
                     ' FileNames is 1-based in the automation model.
                     Return ProjectItem.FileNames(1)
@@ -265,6 +263,7 @@ Public Class VersionInfo
                 StreamWriter = New System.IO.StreamWriter(FileStream, GetEncoding())
                 StreamWriter.Write(Buffer)
             Catch e As Exception
+                If FileStream IsNot Nothing Then FileStream.Close()
                 OutputWindowPane.OutputString(vbLf + _
                                               String.Format(StringResources.GetString("strVHErrorCreate", CultureInfo), VersionInfoHeaderName, Project.Name) + vbLf + _
                                               e.Message)
@@ -363,8 +362,8 @@ Public Class VersionInfo
 
         If Projects.Length > 0 Then
 
-            ' The pane is looked up and cleared only when there is at least one project, so
-            ' earlier output stays if nothing is selected.
+            ' The pane is cleared only when there is at least one project, so earlier output
+            ' stays if nothing is selected.
             OutputWindowPane = CType(Tools.FindOutputWindowPane(OutputWindowPaneName, True), EnvDTE.OutputWindowPane)
 
 
@@ -397,6 +396,7 @@ Public Class VersionInfo
     End Function
 
     Private Sub AddVersionInfoResult(ByVal AddVersionInfoCount As Integer, ByVal Errors As Integer)
+        If OutputWindowPane Is Nothing Then OutputWindowPane = CType(Tools.FindOutputWindowPane(OutputWindowPaneName, True), EnvDTE.OutputWindowPane)
 
         If Errors > 1 Then
             OutputWindowPane.OutputString(String.Format( _
@@ -404,7 +404,7 @@ Public Class VersionInfo
 
         ElseIf Errors = 0 Then
             If AddVersionInfoCount = 0 Then OutputWindowPane.OutputString( _
-                StringResources.GetString("strVRNoCpp") + vbLf)
+                StringResources.GetString("strVRNoCpp", CultureInfo) + vbLf)
             If AddVersionInfoCount > 1 Then OutputWindowPane.OutputString( _
                 String.Format(StringResources.GetString("strVRSuccess", CultureInfo), AddVersionInfoCount) + vbLf)
         End If
