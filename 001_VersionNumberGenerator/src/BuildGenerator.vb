@@ -103,51 +103,50 @@ Public Class BuildGenerator
     End Function
 
     Private Function GetRevision(ByRef input As String) As Integer
-        Dim group As Match
+        Dim entry As Match
         ' get the revision value from the version information header
-        group = Regex.Match(input, begin_line_pattern & define_revision_pattern)
-        If group.Success Then
+        entry = Regex.Match(input, begin_line_pattern & define_revision_pattern)
+        If entry.Success Then
             ' The header keeps the value used by the last build, so this build uses it plus
             ' one: "#define BUILD 41" gives 42. No entry gives 0. A number too large for
             ' Integer throws, which ProcessVersionInfoHeader returns as False.
-            GetRevision = CInt(Regex.Match(group.Value, "\d+").ToString) + 1
+            GetRevision = CInt(Regex.Match(entry.Value, "\d+").ToString) + 1
         Else
             GetRevision = 0
         End If
     End Function
 
     Private Function GetEnabledState(ByRef input As String) As Boolean
-        Dim group As Match
+        Dim entry As Match
         ' get the state value from the version information header
-        group = Regex.Match(input, begin_line_pattern & define_enabled_pattern)
+        entry = Regex.Match(input, begin_line_pattern & define_enabled_pattern)
         ' A missing ENABLED entry means enabled; the captured "0" or "1" is converted to
         ' Boolean.
-        Return Not group.Success OrElse group.Groups(1).Value
+        Return Not entry.Success OrElse entry.Groups(1).Value
     End Function
 
     Private Function GetDebugState(ByRef input As String) As Boolean
-        Dim group As Match
+        Dim entry As Match
         ' get the state value from the version information header
-        group = Regex.Match(input, begin_line_pattern & define_debug_pattern)
+        entry = Regex.Match(input, begin_line_pattern & define_debug_pattern)
         ' A missing DEBUG entry means False, so debug builds are skipped by default.
-        Return group.Success AndAlso group.Groups(1).Value
+        Return entry.Success AndAlso entry.Groups(1).Value
     End Function
 
     Private Function GetCreationDate(ByRef input As String) As Date
-        Dim group As Match
+        Dim entry As Match
         ' retrieve the creation date value from the version information header
-        group = Regex.Match(input, begin_line_pattern & define_creation_date_pattern)
+        entry = Regex.Match(input, begin_line_pattern & define_creation_date_pattern)
         ' Dates are month/day/year: group 1 month, 2 day, 3 year. An impossible date such as
         ' 13/1/2020 makes the Date constructor throw, which ProcessVersionInfoHeader returns
         ' as False.
-        If group.Success Then
-            group = Regex.Match(group.Value, creation_date_pattern)
+        If entry.Success Then
+            entry = Regex.Match(entry.Value, creation_date_pattern)
         Else
-            group = Regex.Match("1/1/2001", creation_date_pattern)
+            entry = Regex.Match("1/1/2001", creation_date_pattern)
         End If
         ' process the creation date value
-        Dim dt As New Date(CType(group.Groups(3).Value, Integer), CType(group.Groups(1).Value, Integer), CType(group.Groups(2).Value, Integer))
-        Return dt
+        Return New Date(CType(entry.Groups(3).Value, Integer), CType(entry.Groups(1).Value, Integer), CType(entry.Groups(2).Value, Integer))
     End Function
 
     Private Function ProcessVersionInfoHeader() As Boolean
@@ -308,11 +307,11 @@ CompactVersionNumber(old_version_match, new_version_match))
     ''' </summary>
     Private Function UpdateVersionInfoResources(ByVal ProjectItems As ProjectItems) As Boolean
         ' process and update the version information resources
-        For Each x As String In VersionInfoResourcePathList
-            If Not UpdateVersionInfoResource(x) Then
+        For Each VersionInfoResourcePath As String In VersionInfoResourcePathList
+            If Not UpdateVersionInfoResource(VersionInfoResourcePath) Then
                 Return False
             End If
-        Next x
+        Next VersionInfoResourcePath
         Return True
     End Function
 
@@ -325,17 +324,17 @@ CompactVersionNumber(old_version_match, new_version_match))
         ' entry exists only after "//", nothing is written, so a commented-out entry is not
         ' added back. Otherwise new_entry is appended after a CRLF. String.Replace changes
         ' every copy of the matched text.
-        Dim group As String
+        Dim entry As String
         ' replace the pattern using this replacement string
-        group = Regex.Match(input, begin_line_pattern & pattern).ToString
-        If group <> "" Then
+        entry = Regex.Match(input, begin_line_pattern & pattern).ToString
+        If entry <> "" Then
             If replacement <> "" Then
-                input = input.Replace(group, replacement)
+                input = input.Replace(entry, replacement)
             End If
         Else
             ' get the commented portion 
-            group = Regex.Match(input, begin_comment_line_pattern & pattern).ToString
-            If group = "" Then
+            entry = Regex.Match(input, begin_comment_line_pattern & pattern).ToString
+            If entry = "" Then
                 ' appending  the new entry to the end of the file
                 input &= vbCrLf & new_entry
             End If
