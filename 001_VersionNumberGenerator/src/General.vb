@@ -267,7 +267,7 @@ Public Class General
         comboBoxLanguages.SelectedIndex = 0
 
 
-        labelInfo.Text = StringResources.GetString("strHDVersion", AppCultureInfo) & " 1.10.11.620" & vbNewLine & vbNewLine
+        labelInfo.Text = StringResources.GetString("strHDVersion", AppCultureInfo) & " " & Tools.AddinVer & vbNewLine & vbNewLine
         labelInfo.Text &= StringResources.GetString("addinDetails", AppCultureInfo).Replace("\r\n", vbNewLine)
 
         ' The info label is set to AutoSize and placed so that it ends at the bottom edge of the

@@ -125,38 +125,38 @@ Public Class VersionInfo
 #Region " Version Info functions "
 
     Friend Function WriteVIHAbout(ByRef project As String) As String
-        Dim numl As Integer
-        Dim prel As String
+        Dim Width As Integer
+        Dim Indent As String
 
-        ' Labels are right-aligned to numl characters. For example, "{0,13}" pads a 7-character
+        ' Labels are right-aligned to Width characters. For example, "{0,13}" pads a 7-character
         ' label with 6 leading spaces. Culture 2052 uses a 7-wide column and one fewer tab on
         ' continuation lines.
         Select Case (CultureInfo.LCID)
             Case 2052
-                numl = 7
-                prel = vbTab & vbTab & vbTab
+                Width = 7
+                Indent = vbTab & vbTab & vbTab
             Case Else
-                numl = 13
-                prel = vbTab & vbTab & vbTab & vbTab
+                Width = 13
+                Indent = vbTab & vbTab & vbTab & vbTab
         End Select
 
         WriteVIHAbout = "/*" & vbNewLine & _
-          " *" & String.Format("{0," & numl & "}", StringResources.GetString("strHDAuthor", CultureInfo)) & vbTab & "Copyright (c) 2005-" & Date.Now.Year & " Chris Sample" & vbNewLine & _
+          " *" & String.Format("{0," & Width & "}", StringResources.GetString("strHDAuthor", CultureInfo)) & vbTab & "Copyright (c) 2005-" & Date.Now.Year & " Chris Sample" & vbNewLine & _
           " *" & vbNewLine & _
-          " *" & String.Format("{0," & numl & "}", StringResources.GetString("strHDDesc", CultureInfo)) & vbTab & String.Format(StringResources.GetString("strHDDescInfo", CultureInfo), vbNewLine & " *" & prel, "http://vendor.example", "support@vendor.example") & vbNewLine & _
+          " *" & String.Format("{0," & Width & "}", StringResources.GetString("strHDDesc", CultureInfo)) & vbTab & String.Format(StringResources.GetString("strHDDescInfo", CultureInfo), vbNewLine & " *" & Indent, Tools.HomePage, Tools.Email) & vbNewLine & _
           " *" & vbNewLine & _
-          " *" & String.Format("{0," & numl & "}", StringResources.GetString("strHDVersion", CultureInfo)) & vbTab & String.Format(StringResources.GetString("strHDVersionInfo", CultureInfo), "1.02", "1.10.11.620", "2008") & vbNewLine & _
+          " *" & String.Format("{0," & Width & "}", StringResources.GetString("strHDVersion", CultureInfo)) & vbTab & String.Format(StringResources.GetString("strHDVersionInfo", CultureInfo), Tools.VIVer, Tools.AddinVer, Tools.VSVer) & vbNewLine & _
           " *" & vbNewLine
         ' The translation block is written only when the resource has translator text for the
         ' chosen culture.
         If StringResources.GetString("strHDTranslatorInfo", CultureInfo) <> "" Then
             WriteVIHAbout &= _
-          " *" & String.Format("{0," & numl & "}", StringResources.GetString("strHDTranslation", CultureInfo)) & vbTab & String.Format(StringResources.GetString("strHDTranslatorInfo", CultureInfo), vbNewLine & " *" & prel) & vbNewLine & _
+          " *" & String.Format("{0," & Width & "}", StringResources.GetString("strHDTranslation", CultureInfo)) & vbTab & String.Format(StringResources.GetString("strHDTranslatorInfo", CultureInfo), vbNewLine & " *" & Indent) & vbNewLine & _
           " *" & vbNewLine
         End If
         WriteVIHAbout &= _
-          " *" & String.Format("{0," & numl & "}", StringResources.GetString("strHDFile", CultureInfo)) & vbTab & "VersionInfo.h" & vbNewLine & _
-          " *" & String.Format("{0," & numl & "}", StringResources.GetString("strHDProject", CultureInfo)) & vbTab & project & vbNewLine & _
+          " *" & String.Format("{0," & Width & "}", StringResources.GetString("strHDFile", CultureInfo)) & vbTab & VersionInfoHeaderName & vbNewLine & _
+          " *" & String.Format("{0," & Width & "}", StringResources.GetString("strHDProject", CultureInfo)) & vbTab & project & vbNewLine & _
           " */" & vbNewLine
     End Function
 
@@ -224,7 +224,7 @@ Public Class VersionInfo
             ' creation. Any other failure, including a missing directory, goes to the outer
             ' handler.
             FileStream = New FileStream(VersionInfoHeaderPath, FileMode.Open, FileAccess.Read, FileShare.Read)
-        Catch FileNotFoundException As FileNotFoundException
+        Catch ex As FileNotFoundException
             Buffer = _
                 WriteVIHAbout(Project.Name) & vbNewLine & _
                 WriteVIHEnabled("1") & vbNewLine & _
@@ -239,17 +239,17 @@ Public Class VersionInfo
                 FileStream = New FileStream(VersionInfoHeaderPath, FileMode.CreateNew, FileAccess.Write, FileShare.None)
                 StreamWriter = New StreamWriter(FileStream, GetEncoding)
                 StreamWriter.Write(Buffer)
-            Catch IOException As Exception
+            Catch e As Exception
                 If Not FileStream Is Nothing Then FileStream.Close()
-                OutputWindowPane.OutputString(vbLf & String.Format(StringResources.GetString("strVHErrorCreate", CultureInfo), VersionInfoHeaderName, Project.Name) & vbLf & IOException.Message)
+                OutputWindowPane.OutputString(vbLf & String.Format(StringResources.GetString("strVHErrorCreate", CultureInfo), VersionInfoHeaderName, Project.Name) & vbLf & e.Message)
                 Return False
             End Try
             StreamWriter.Close()
             FileStream.Close()
             OutputWindowPane.OutputString(String.Format(StringResources.GetString("strVHFileNotFound", CultureInfo), VersionInfoHeaderName, Project.Name, ControlChars.Lf) & vbLf)
             Return True
-        Catch Exception As Exception
-            OutputWindowPane.OutputString(vbLf & String.Format(StringResources.GetString("strVHErrorOpen", CultureInfo), VersionInfoHeaderName, Project.Name) & vbLf & Exception.Message)
+        Catch e As Exception
+            OutputWindowPane.OutputString(vbLf & String.Format(StringResources.GetString("strVHErrorOpen", CultureInfo), VersionInfoHeaderName, Project.Name) & vbLf & e.Message)
             Return False
         End Try
         FileStream.Close()
@@ -281,7 +281,7 @@ Public Class VersionInfo
 
         ' Only projects of this kind get the header. All others are reported with the strVPNoCpp
         ' message.
-        If Project.Kind.ToString.Equals("{8BC9CEB8-8B4A-11D0-8D11-00A0C91BC942}") Then
+        If Project.Kind.ToString.Equals(Tools.VCProjectGUID) Then
             ConfigurationType = CInt(Project.ConfigurationManager.ActiveConfiguration.Properties.Item("ConfigurationType").Value.ToString)
             ' Only configuration types 1 and 2 are counted and processed. Other types are reported
             ' with the strVPNoExeOrDll message.
@@ -386,7 +386,7 @@ Public Class VersionInfo
         ' the same name when the setting changes.
         OutputWindowPaneName = StringResources.GetString("strOutputVI", New CultureInfo(App.LocaleID))
         VersionInfoResourcePathList = New ArrayList
-        LCID = CType(App.Properties("Version Number Generator", "General").Item("LCID").Value, Integer)
+        LCID = CType(App.Properties(Tools.AddinName, "General").Item("LCID").Value, Integer)
         ' A stored LCID of 0 means the IDE's locale is used for all header text and messages.
         CultureInfo = New CultureInfo(Tools.IIf(LCID = 0, App.LocaleID, LCID))
     End Sub

@@ -168,7 +168,7 @@ Public Class VersionInfo
                String.Format(StringResources.GetString("strHDDescInfo", CultureInfo), vbCrLf & " *" & Indent, "http://author.example", "support@author.example") & vbCrLf & _
                " *" & vbCrLf & _
                " *" & String.Format("{0," & Width & "}", StringResources.GetString("strHDVersion", CultureInfo)) & vbTab & _
-               String.Format(StringResources.GetString("strHDVersionInfo", CultureInfo), "1.02", "1.10.11.620", "2010") & vbCrLf & _
+               String.Format(StringResources.GetString("strHDVersionInfo", CultureInfo), Tools.VIVer, Tools.AddinVer, Tools.VSVer) & vbCrLf & _
                " *" & vbCrLf
 
         ' The translator block is written only when the resource string for the current
@@ -330,7 +330,7 @@ Public Class VersionInfo
     Private Sub AddVersionInfoToProject(ByRef Project As EnvDTE.Project, ByRef AddVersionInfoCount As Integer, ByRef Errors As Integer)
 
         ' Projects of any other kind are not touched and get the strVPNoCpp message.
-        If Project.Kind.ToString.Equals("{8BC9CEB8-8B4A-11D0-8D11-00A0C91BC942}") Then
+        If Project.Kind.ToString.Equals(Tools.VCProjectGUID) Then
             ' Only configuration types 1 and 2 get a header; any other type is reported with
             ' strVPNoExeOrDll.
             Select Case CInt(Project.ConfigurationManager.ActiveConfiguration.Properties.Item("ConfigurationType").Value.ToString)
@@ -440,7 +440,7 @@ Public Class VersionInfo
 
     Public Sub New(ByRef Application As Object, ByRef AddInInst As Object)
         App = CType(Application, EnvDTE80.DTE2)
-        OutputWindow = App.Windows.Item("{34E76E81-EE4A-11D0-AE2E-00A0C90FFFC3}") 'vsWindowKindOutput
+        OutputWindow = App.Windows.Item(EnvDTE.Constants.vsWindowKindOutput)
 
         Tools = New Tools(Application, AddInInst, StringResources)
 
@@ -453,7 +453,7 @@ Public Class VersionInfo
 
         Dim LCID As Integer
 
-        LCID = CInt(App.Properties("Version Number Generator", "General").Item("LCID").Value)
+        LCID = CInt(App.Properties(Tools.AddinName, "General").Item("LCID").Value)
 
         ' A stored LCID of 0 means follow the IDE's locale; any other value overrides it for
         ' all generated text.
