@@ -58,11 +58,11 @@ Public Class Tools
         ''' ctrlInfo is a structure, so storing it in RefCtrlInfo copies it, and later changes to
         ''' the argument do not show here.
         ''' </summary>
-        Public Sub New(ByRef ctrlInfo As ControlInfo, ByVal uniqueCtrlNname As String, ByVal ctrlCaption As String, _
+        Public Sub New(ByRef ctrlInfo As ControlInfo, ByVal uniqueCtrlName As String, ByVal ctrlCaption As String, _
                        ByVal ctrlToolTip As String, Optional ByVal ctrlBeginGroup As Boolean = False, Optional ByVal ctrlOffset As Integer = 1)
             Me.RefCtrlInfo = ctrlInfo
             Me.CanonicalName = ""
-            Me.Name = uniqueCtrlNname
+            Me.Name = uniqueCtrlName
             Me.Caption = ctrlCaption
             Me.ToolTip = ctrlToolTip
             Me.BeginGroup = ctrlBeginGroup

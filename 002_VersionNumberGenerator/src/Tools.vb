@@ -136,18 +136,18 @@ Public Class Tools
 
     ' Returns number of VC++ subprojects recursively
     Private Function VCSubProjectsCount(ByRef ProjectItems As ProjectItems) As Integer
-        Dim m_Project As Project
-        Dim m_ProjectItem As ProjectItem
+        Dim subProject As Project
+        Dim projectItem As ProjectItem
         Dim count As Integer = 0
 
-        For Each m_ProjectItem In ProjectItems
+        For Each projectItem In ProjectItems
             ' SubProject is Nothing for ordinary items, so only nested projects are examined.
-            m_Project = m_ProjectItem.SubProject
-            If m_Project IsNot Nothing Then
+            subProject = projectItem.SubProject
+            If subProject IsNot Nothing Then
                 ' Non-VC++ projects such as solution folders are searched for VC++ projects
                 ' inside them.
-                If Not m_Project.Kind.ToString.Equals(VCProjectGUID) Then
-                    count += VCSubProjectsCount(m_Project.ProjectItems)
+                If Not subProject.Kind.ToString.Equals(VCProjectGUID) Then
+                    count += VCSubProjectsCount(subProject.ProjectItems)
                 Else
                     count += 1
                 End If
@@ -158,17 +158,17 @@ Public Class Tools
 
     ' Returns number of VC++ projects
     Public Function VCProjectsCount() As Integer
-        Dim m_Projects As Projects = App.Solution.Projects
-        Dim m_Project As Project
+        Dim projects As Projects = App.Solution.Projects
+        Dim project As Project
         Dim count As Integer = 0
 
-        For Each m_Project In m_Projects
-            If m_Project.Kind.ToString.Equals(VCProjectGUID) Then
+        For Each project In projects
+            If project.Kind.ToString.Equals(VCProjectGUID) Then
                 count += 1
             Else
                 ' Top-level projects that are not VC++ may still contain VC++ projects further
                 ' down.
-                count += VCSubProjectsCount(m_Project.ProjectItems)
+                count += VCSubProjectsCount(project.ProjectItems)
             End If
         Next
         Return count
@@ -272,8 +272,8 @@ Public Class Tools
     End Function
 
     Private Function GetCommandBarById(ByVal profferCommands As EnvDTE.IVsProfferCommands, ByVal guidString As String, ByVal id As UInteger) As CommandBar
-        Dim guidGeneral As New Guid(guidString)
-        Return DirectCast(profferCommands.FindCommandBar(IntPtr.Zero, guidGeneral, id), CommandBar)
+        Dim guid As New Guid(guidString)
+        Return DirectCast(profferCommands.FindCommandBar(IntPtr.Zero, guid, id), CommandBar)
     End Function
 
     Private Function GetCommandBarByName(ByRef cmdMenuBar As CommandBar, ByVal cmdBarName As String) As CommandBar
@@ -348,10 +348,10 @@ Public Class Tools
         ''' <summary>
         ''' The default Offset of 1 places the new control right after the reference control.
         ''' </summary>
-        Public Sub New(ByRef ctrlInfo As ControlInfo, ByVal uniqueCtrlNname As String, ByVal ctrlCaption As String, ByVal ctrlToolTip As String, Optional ByVal ctrlBeginGroup As Boolean = False, Optional ByVal ctrlOffset As Integer = 1)
+        Public Sub New(ByRef ctrlInfo As ControlInfo, ByVal uniqueCtrlName As String, ByVal ctrlCaption As String, ByVal ctrlToolTip As String, Optional ByVal ctrlBeginGroup As Boolean = False, Optional ByVal ctrlOffset As Integer = 1)
             RefCtrlInfo = ctrlInfo
             CanonicalName = ""
-            Name = uniqueCtrlNname
+            Name = uniqueCtrlName
             Caption = ctrlCaption
             ToolTip = ctrlToolTip
             BeginGroup = ctrlBeginGroup
@@ -378,11 +378,11 @@ Public Class Tools
 
     Public Sub AddCtrlToCmdBar(ByRef CmdBarInfo As ControlInfo, ByRef CtrlData As ControlData)
         Dim cmdBarObj As Object
-        ' A version string such as "10.0" gives 10; this local hides the VSVer constant.
-        Dim VSVer As Integer = CInt(App.Version.Split(New Char() {"."c})(0))
+        ' A version string such as "10.0" gives 10.
+        Dim AppVer As Integer = CInt(App.Version.Split(New Char() {"."c})(0))
 
         Try
-            If VSVer < 10 Then cmdBarObj = App.CommandBars
+            If AppVer < 10 Then cmdBarObj = App.CommandBars
 
             Dim ivsProfferCommands As EnvDTE.IVsProfferCommands = GetIVsProfferCommands()
             Dim cmdBar As CommandBar = Nothing
@@ -391,8 +391,8 @@ Public Class Tools
             ' A named bar is looked up among the popups of the main menu bar (ID 0); otherwise
             ' it is fetched by Guid and command ID.
             If CmdBarInfo.Name <> "" Then
-                Dim tmpCmdBar As CommandBar = GetCommandBarById(ivsProfferCommands, guidSHLMainMenu, 0)
-                cmdBar = GetCommandBarByName(tmpCmdBar, CmdBarInfo.Name)
+                Dim cmdBarMainMenu As CommandBar = GetCommandBarById(ivsProfferCommands, guidSHLMainMenu, 0)
+                cmdBar = GetCommandBarByName(cmdBarMainMenu, CmdBarInfo.Name)
             Else
                 cmdBar = GetCommandBarById(ivsProfferCommands, CmdBarInfo.Guid, CmdBarInfo.CmdID)
             End If
