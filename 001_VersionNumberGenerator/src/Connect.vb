@@ -76,12 +76,12 @@ Partial Public Class Connect
         If (DisconnectMode <> Extensibility.ext_DisconnectMode.ext_dm_UISetupComplete) Then
 
             'Alle Commands die mit VersionNumberGenerator anfangen löschen
-            Dim cmdasDisconnect As EnvDTE.Command
+            Dim cmd As EnvDTE.Command
             ' Every command whose name starts with this prefix is removed, so commands the
             ' add-in registered in earlier sessions go too.
-            For Each cmdasDisconnect In Me.App.Commands
-                If cmdasDisconnect.Name.StartsWith("VersionNumberGenerator") Then
-                    cmdasDisconnect.Delete()
+            For Each cmd In Me.App.Commands
+                If cmd.Name.StartsWith("VersionNumberGenerator") Then
+                    cmd.Delete()
                 End If
             Next
 
@@ -131,12 +131,12 @@ Partial Public Class Connect
 
                 'Anzahl der VC-Projekten
                 Dim ActiveProjectsCount As Integer = Me.Tools.ActiveVCProjectsCount
-                Dim cProjectsCount As Integer = Me.Tools.VCProjectsCount
+                Dim ProjectsCount As Integer = Me.Tools.VCProjectsCount
 
                 Dim ActiveProjects As Array = Me.App.ActiveSolutionProjects
                 ' Hidden when no solution is open, when the solution has no VC projects, or
                 ' when projects are selected but none of them is a VC project.
-                If (Me.App.Solution.IsOpen <> True) Or (cProjectsCount = 0) Or ((ActiveProjects.Length > 0) And ActiveProjectsCount = 0) Then
+                If (Me.App.Solution.IsOpen <> True) Or (ProjectsCount = 0) Or ((ActiveProjects.Length > 0) And ActiveProjectsCount = 0) Then
                     StatusOption = EnvDTE.vsCommandStatus.vsCommandStatusInvisible Or EnvDTE.vsCommandStatus.vsCommandStatusSupported
                 Else
                     ' With nothing selected the command works on the whole solution, so the
@@ -243,13 +243,13 @@ Partial Public Class Connect
 
         For Each Proj As EnvDTE.Project In Me.App.Solution.Projects
             ' Only projects whose Kind matches this GUID are considered.
-            If Proj.Kind.ToString.Equals("{8BC9CEB8-8B4A-11D0-8D11-00A0C91BC942}") Then
+            If Proj.Kind.ToString.Equals(Tools.VCProjectGUID) Then
                 ' Names are compared in lower case, so a difference in case still matches.
                 If Project.ToLower.Equals(Proj.UniqueName.ToLower) Then
-                    Dim tProjType As Integer = CInt(Proj.ConfigurationManager.ActiveConfiguration.Properties.Item("ConfigurationType").Value.ToString)
+                    Dim ConfigurationType As Integer = CInt(Proj.ConfigurationManager.ActiveConfiguration.Properties.Item("ConfigurationType").Value.ToString)
                     ' Only configuration types 1 and 2 go on; any other type leaves the
                     ' handler without touching the table.
-                    If (tProjType < 1) Or (tProjType > 2) Then Exit Sub
+                    If (ConfigurationType < 1) Or (ConfigurationType > 2) Then Exit Sub
 
                     ' The first configuration of a project in a build stores True and runs the
                     ' begin step. A second configuration sets the entry to False, so its done
@@ -276,16 +276,16 @@ Partial Public Class Connect
         If BuildAction = False Then Exit Sub
 
         For Each Proj As EnvDTE.Project In Me.App.Solution.Projects
-            If Proj.Kind.ToString.Equals("{8BC9CEB8-8B4A-11D0-8D11-00A0C91BC942}") Then
+            If Proj.Kind.ToString.Equals(Tools.VCProjectGUID) Then
                 If Project.ToLower.Equals(Proj.UniqueName.ToLower) Then
-                    Dim tProjType As Integer = CInt(Proj.ConfigurationManager.ActiveConfiguration.Properties.Item("ConfigurationType").Value.ToString)
-                    If (tProjType < 1) Or (tProjType > 2) Then Exit Sub
+                    Dim ConfigurationType As Integer = CInt(Proj.ConfigurationManager.ActiveConfiguration.Properties.Item("ConfigurationType").Value.ToString)
+                    If (ConfigurationType < 1) Or (ConfigurationType > 2) Then Exit Sub
 
                     If ProjectsUniqueNameTable.Contains(Project.ToLower) Then
                         ' Only an entry still True runs the done step, so done runs at most
                         ' once per project and build.
-                        Dim Success2 As Boolean = CType(ProjectsUniqueNameTable.Item(Project.ToLower), Boolean)
-                        If Success2 = True Then
+                        Dim FirstConfiguration As Boolean = CType(ProjectsUniqueNameTable.Item(Project.ToLower), Boolean)
+                        If FirstConfiguration = True Then
                             Dim BG As BuildGenerator = Me.BuildGeneratorTable.Item(Project.ToLower)
                             BG.BuildProjConfigDone(Success)
                         End If

@@ -123,10 +123,10 @@ Public Class General
     End Sub
 
     Private Sub checkBoxMenuContext_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles checkBoxMenuContext.Click
-        Dim cbo As Windows.Forms.CheckBox = CType(sender, Windows.Forms.CheckBox)
+        Dim chk As Windows.Forms.CheckBox = CType(sender, Windows.Forms.CheckBox)
         ' Cycles Unchecked to Checked and Checked to Unchecked; Indeterminate (2) becomes Checked,
         ' so a click never leads back to Indeterminate.
-        cbo.CheckState = CType((cbo.CheckState + 1) Mod (2), CheckState)
+        chk.CheckState = CType((chk.CheckState + 1) Mod (2), CheckState)
     End Sub
 
 
@@ -275,10 +275,10 @@ Public Class General
         labelInfo.Top = Me.Height - labelInfo.Height
 
 
-        Dim actualLCID As Integer = GetLCID()
+        Dim currentLCID As Integer = GetLCID()
         ' With no stored language the default entry stays selected; a stored LCID is selected in
         ' the scan below.
-        If (actualLCID = 0) Then
+        If (currentLCID = 0) Then
             comboBoxLanguages.SelectedIndex = 0
         End If
 
@@ -320,7 +320,7 @@ Public Class General
                     Me.ciItems(comboBoxLanguages.Items.Count) = ci.LCID
                     comboBoxLanguages.Items.Add(ci.NativeName)
 
-                    If ci.LCID = actualLCID Then
+                    If ci.LCID = currentLCID Then
                         comboBoxLanguages.SelectedIndex = comboBoxLanguages.Items.Count - 1
                     End If
                 End If
